@@ -109,12 +109,12 @@ Public Class ProjectTemplateFrm
 
     Public Function PharseDate(ByVal aDateTime As Date, ByVal aCultureName As String)
 
-        Dim theCulture As Globalization.CultureInfo
+        Dim theCulture As System.Globalization.CultureInfo
         Dim theDateResult As String
         Dim theDateSplited() As String
         Dim theDate As Date
 
-        theCulture = New Globalization.CultureInfo(aCultureName)
+        theCulture = New System.Globalization.CultureInfo(aCultureName)
 
         theDate = aDateTime.ToUniversalTime.AddMinutes(-Int(Session("TimeOffSet")))
         theDate = theDate.ToLocalTime
