@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="SystemLogout.aspx.vb" Inherits="requestXpress.SystemLogout" %>
