@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="ClearTempDocument.aspx.vb" Inherits="requestXpress.ClearTempDocument" %>

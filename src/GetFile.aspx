@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="GetFile.aspx.vb" Inherits="requestXpress.GetFile" %>

@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="GetTempFile.aspx.vb" Inherits="requestXpress.GetTempFile" %>
