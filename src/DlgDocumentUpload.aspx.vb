@@ -42,7 +42,7 @@ Public Class DlgDocumentUpload
             Dim t2 As Integer = DocFileName.LastIndexOf("\")
             DocFileName = DocFileName.Substring(t2 + 1)
             Dim FileLen As Integer = Request.Files("UploadFile").ContentLength
-            Dim Document(FileLen) As Byte
+            Dim Document(FileLen - 1) As Byte
             Dim inStream As System.IO.Stream
             inStream = Request.Files("UploadFile").InputStream
             inStream.Read(Document, 0, FileLen)
