@@ -143,7 +143,7 @@ Public Class ProjectTemplateFrm
         End If
 
         theDate = theResult.ToUniversalTime
-        theResult = theDate.AddMinutes(-Int(Session("TimeOffSet")))
+        theResult = theDate.AddMinutes(Int(Session("TimeOffSet")))
 
         Return theResult
 
