@@ -1,15 +1,5 @@
 ' Clients, projects, project types and lookups (issue 5), run behind the expiry check.
 Public Class ClientsTests
-    Private Shared Function NextId(name As String) As String
-        Return CStr(Db.Scalar("SELECT idvalue FROM dbo.sa_GetNextID(@n)", "n", name))
-    End Function
-
-    ' The value of a hidden field that a save page sends back.
-    Private Shared Function Field(r As Reply, name As String) As String
-        Dim m = Regex.Match(r.Body, "<input[^>]*name=""" & name & """[^>]*>")
-        Return HttpUtility.HtmlDecode(Regex.Match(m.Value, "value=""([^""]*)""").Groups(1).Value)
-    End Function
-
     ' A logged on user of security level 2, other than admin.
     Private Shared Function OtherUser() As Browser
         Dim name = Db.Unique("cl")
@@ -32,7 +22,7 @@ Public Class ClientsTests
     End Function
 
     <Fact> Public Sub ClientFormListsOptionsAndAdminPanelBySecurityLevel()
-        Dim pos = NextId("Position")
+        Dim pos = Db.NextId("Position")
         Db.Exec("INSERT INTO dbo.lu_position VALUES (@i, @n)", "i", CInt(pos), "n", "Pos" & pos)
         Dim r = Browser.Admin().Page("FrmClient.aspx")
         Assert.Contains("<option value='Australia'>Australia", r.Body)
@@ -46,8 +36,8 @@ Public Class ClientsTests
     End Sub
 
     <Fact> Public Sub ProcessClientListsDetailAddressesContactsProjects()
-        Dim c = NextId("ClientID"), a = NextId("ClientAddressID"), k = NextId("ClientContactID"), p = NextId("ProjectID")
-        Dim t = NextId("ProjectType"), pc = NextId("ProjectClientID"), name = Db.Unique("Client")
+        Dim c = Db.NextId("ClientID"), a = Db.NextId("ClientAddressID"), k = Db.NextId("ClientContactID"), p = Db.NextId("ProjectID")
+        Dim t = Db.NextId("ProjectType"), pc = Db.NextId("ProjectClientID"), name = Db.Unique("Client")
         Db.Exec("INSERT INTO dbo.client VALUES (@c, @n, '1', '2', 'e@f.g', 'w.g', @a, @a)", "c", CInt(c), "n", name, "a", CInt(a))
         Db.Exec("INSERT INTO dbo.clientaddress VALUES (@a, @c, 'Office', '1 Main St', 'Town', 'NSW', '2000', 'Australia')", "a", CInt(a), "c", CInt(c))
         Db.Exec("INSERT INTO dbo.clientcontact VALUES (@k, @c, 'Ms', 'Jane', 'Doe', 2, @a, 'p', 'f', 'm', 'j@d.e')", "k", CInt(k), "c", CInt(c), "a", CInt(a))
@@ -68,14 +58,14 @@ Public Class ClientsTests
 
     <Fact> Public Sub SaveClientStoresChangesAndRefusesTakenNamesAndLocks()
         Dim b = Browser.Admin()
-        Dim c = NextId("ClientID"), a1 = NextId("ClientAddressID"), a2 = NextId("ClientAddressID"), k = NextId("ClientContactID")
+        Dim c = Db.NextId("ClientID"), a1 = Db.NextId("ClientAddressID"), a2 = Db.NextId("ClientAddressID"), k = Db.NextId("ClientContactID")
         Dim name = Db.Unique("Client")
         Dim r = SaveClient(b, c, name, "Insert",
             a1 & "|" & c & "|Office|1 Main St|Town|NSW|2000|Australia|Insert::" & a2 & "|" & c & "|Home|2 Side St|City|VIC|3000|Japan|Insert",
             k & "|" & c & "||Mr|John|Smith|1|" & a1 & "|p|f|m|j@s.t|Insert")
-        Assert.Equal("EXECUTED", Field(r, "Flag"))
-        Assert.Equal(c, Field(r, "RSPrimaryID"))
-        Assert.Equal("", Field(r, "RecordLockedBy"))
+        Assert.Equal("EXECUTED", r.Field("Flag"))
+        Assert.Equal(c, r.Field("RSPrimaryID"))
+        Assert.Equal("", r.Field("RecordLockedBy"))
         r = b.Page("ProcessClient.aspx?ClientID=" & c)
         Assert.Contains("name='PhoneNo' value='02 1'", r.Body)
         Assert.Contains("var AddressRS = '" & a1 & "|" & c & "|Office|1 Main St|Town|NSW|2000|Australia|None::" & a2 & "|" & c & "|Home|2 Side St|City|VIC|3000|Japan|None';", r.Body)
@@ -90,16 +80,16 @@ Public Class ClientsTests
         Assert.Contains("|John|Smith|", r.Body)
 
         ' a name another client has (in any case): Exist, nothing saved
-        Dim c2 = NextId("ClientID")
+        Dim c2 = Db.NextId("ClientID")
         r = SaveClient(b, c2, (name & "X").ToUpper(), "Insert", "", "")
-        Assert.Equal("Exist", Field(r, "ActionType"))
-        Assert.Equal("EXECUTED", Field(r, "Flag"))
+        Assert.Equal("Exist", r.Field("ActionType"))
+        Assert.Equal("EXECUTED", r.Field("Flag"))
         Assert.Equal(0, CInt(Db.Scalar("SELECT count(*) FROM dbo.client WHERE clientid = @c", "c", CInt(c2))))
 
         ' admin's session holds the lock: another user saves nothing and learns who holds it
         Dim other = OtherUser()
         r = SaveClient(other, c, name & "y", "Update", "", k & "|" & c & "||Mr|Jo|Smith|1|0|p|f|m|j@s.t|Delete")
-        Assert.Equal("admin", Field(r, "RecordLockedBy"))
+        Assert.Equal("admin", r.Field("RecordLockedBy"))
         Assert.Equal(name & "x", CStr(Db.Scalar("SELECT clientname FROM dbo.client WHERE clientid = @c", "c", CInt(c))))
         Assert.Equal(1, CInt(Db.Scalar("SELECT count(*) FROM dbo.clientcontact WHERE clientcontactid = @k", "k", CInt(k))))
 
@@ -110,9 +100,9 @@ Public Class ClientsTests
     End Sub
 
     <Fact> Public Sub ProcessProjectWritesTheFormScriptAndLists()
-        Dim p = NextId("ProjectID"), c = NextId("ClientID"), pc = NextId("ProjectClientID"), ar = NextId("AreaID")
-        Dim v = NextId("VersionID"), k = NextId("ClientContactID"), pk = NextId("ProjectContactID"), pu = NextId("ProjectUserID")
-        Dim d = NextId("DocumentID"), cr = NextId("ChangeRequestID")
+        Dim p = Db.NextId("ProjectID"), c = Db.NextId("ClientID"), pc = Db.NextId("ProjectClientID"), ar = Db.NextId("AreaID")
+        Dim v = Db.NextId("VersionID"), k = Db.NextId("ClientContactID"), pk = Db.NextId("ProjectContactID"), pu = Db.NextId("ProjectUserID")
+        Dim d = Db.NextId("DocumentID"), cr = Db.NextId("ChangeRequestID")
         Db.Exec("INSERT INTO dbo.project VALUES (@p, @n, NULL, 'Line <b>')", "p", CInt(p), "n", "O'Neil <" & p & ">")
         Db.Exec("INSERT INTO dbo.projectclient VALUES (@i, @p, @c)", "i", CInt(pc), "p", CInt(p), "c", CInt(c))
         Db.Exec("INSERT INTO dbo.projectarea VALUES (@i, @p, 'UI')", "i", CInt(ar), "p", CInt(p))
@@ -146,15 +136,15 @@ Public Class ClientsTests
 
     <Fact> Public Sub SaveProjectStoresRowsInTheUsersDateFormatAndRefusesTakenNamesAndLocks()
         Dim b = Browser.Admin()
-        Dim p = NextId("ProjectID"), c = NextId("ClientID"), pc = NextId("ProjectClientID"), ar = NextId("AreaID")
-        Dim v = NextId("VersionID"), k = NextId("ClientContactID"), pk = NextId("ProjectContactID"), pu = NextId("ProjectUserID")
+        Dim p = Db.NextId("ProjectID"), c = Db.NextId("ClientID"), pc = Db.NextId("ProjectClientID"), ar = Db.NextId("AreaID")
+        Dim v = Db.NextId("VersionID"), k = Db.NextId("ClientContactID"), pk = Db.NextId("ProjectContactID"), pu = Db.NextId("ProjectUserID")
         Dim name = Db.Unique("Proj")
         Dim r = SaveProject(b, p, name, "Insert", "ClientRS", pc & "|" & p & "|" & c & "|Insert", "AreaRS", ar & "|" & p & "|UI|Insert",
                             "VersionRS", v & "|1.0||03/05/2024|||12/24/2024|notes|desc|Insert",
                             "ContactRS", pk & "|" & p & "|" & c & "|" & k & "|4|03/05/2024||Insert",
                             "UserRS", pu & "|" & p & "|" & k & "|03/06/2024||true|1|Insert")
-        Assert.Equal("EXECUTED", Field(r, "Flag"))
-        Assert.Equal("", Field(r, "RecordLockedBy"))
+        Assert.Equal("EXECUTED", r.Field("Flag"))
+        Assert.Equal("", r.Field("RecordLockedBy"))
         r = b.Page("ProcessProject.aspx?ProjectID=" & p)
         Assert.Contains("ProjectNameEdit.value = '" & name & "';", r.Body)
         Assert.Contains(">About " & name & "</textarea>", r.Body)
@@ -166,7 +156,7 @@ Public Class ClientsTests
 
         ' en-AU reads and writes day first; rows update and delete one by one
         b.SetSession("DateFormat", "en-AU")
-        Dim v2 = NextId("VersionID")
+        Dim v2 = Db.NextId("VersionID")
         SaveProject(b, p, name, "Update", "ClientRS", pc & "|" & p & "|" & c & "|Delete", "AreaRS", ar & "|" & p & "|Core|Update",
                     "VersionRS", v2 & "|2.0||07/08/2024||||||Insert", "UserRS", pu & "|" & p & "|" & k & "|||false|2|Update",
                     "ContactRS", pk & "|" & p & "|" & c & "|" & k & "|4|||Delete")
@@ -181,19 +171,19 @@ Public Class ClientsTests
 
         ' a browser west of UTC reads back the day it wrote
         b.SetSession("TimeOffSet", "300")
-        Dim v3 = NextId("VersionID")
+        Dim v3 = Db.NextId("VersionID")
         SaveProject(b, p, name, "Update", "VersionRS", v3 & "|3.0||09/10/2024||||||Insert")
         Assert.Matches(v3 & "\|3\.0\|[^|]+\|9/10/2024\|", b.Page("ProcessProject.aspx?ProjectID=" & p).Body)
 
         ' a name another project has: Exist, nothing saved
-        Dim p2 = NextId("ProjectID")
-        r = SaveProject(b, p2, name.ToLower(), "Insert", "AreaRS", NextId("AreaID") & "|" & p2 & "|X|Insert")
-        Assert.Equal("Exist", Field(r, "ActionType"))
+        Dim p2 = Db.NextId("ProjectID")
+        r = SaveProject(b, p2, name.ToLower(), "Insert", "AreaRS", Db.NextId("AreaID") & "|" & p2 & "|X|Insert")
+        Assert.Equal("Exist", r.Field("ActionType"))
         Assert.Equal(0, CInt(Db.Scalar("SELECT count(*) FROM dbo.projectarea WHERE projectid = @p", "p", CInt(p2))))
 
         ' locked by admin's session: another user saves nothing
         r = SaveProject(OtherUser(), p, name & "z", "Update", "AreaRS", ar & "|" & p & "|Gone|Delete")
-        Assert.Equal("admin", Field(r, "RecordLockedBy"))
+        Assert.Equal("admin", r.Field("RecordLockedBy"))
         Assert.Equal(name, CStr(Db.Scalar("SELECT projectname FROM dbo.project WHERE projectid = @p", "p", CInt(p))))
         Assert.Equal(1, CInt(Db.Scalar("SELECT count(*) FROM dbo.projectarea WHERE projectid = @p", "p", CInt(p))))
 
@@ -205,11 +195,11 @@ Public Class ClientsTests
 
     <Fact> Public Sub ProjectTypesLinkEnvironmentVariablesListedByLUProject()
         Dim b = Browser.Admin()
-        Dim t = NextId("ProjectType"), p = NextId("ProjectID"), v = NextId("VersionID"), ar = NextId("AreaID")
-        Dim k = NextId("ClientContactID"), pu = NextId("ProjectUserID"), pk = NextId("ProjectContactID"), k2 = NextId("ClientContactID")
+        Dim t = Db.NextId("ProjectType"), p = Db.NextId("ProjectID"), v = Db.NextId("VersionID"), ar = Db.NextId("AreaID")
+        Dim k = Db.NextId("ClientContactID"), pu = Db.NextId("ProjectUserID"), pk = Db.NextId("ProjectContactID"), k2 = Db.NextId("ClientContactID")
         Dim r = b.Page("SaveProjectEnvVarFrm.aspx", "ProjectTypeRS", t & "|Web|Insert::",
                        "EnvironmentRS", t & "|0|1|Insert::" & t & "|0|2|Insert::" & t & "|0|5|NONE::")
-        Assert.Equal("EXECUTED", Field(r, "Flag"))
+        Assert.Equal("EXECUTED", r.Field("Flag"))
         Db.Exec("INSERT INTO dbo.project VALUES (@p, @n, @t, '')", "p", CInt(p), "n", Db.Unique("Proj"), "t", CInt(t))
         Db.Exec("INSERT INTO dbo.projectversion (versionid, projectid, version) VALUES (@v, @p, '1.0')", "v", CInt(v), "p", CInt(p))
         Db.Exec("INSERT INTO dbo.projectarea VALUES (@a, @p, 'UI')", "a", CInt(ar), "p", CInt(p))
@@ -241,9 +231,9 @@ Public Class ClientsTests
             Assert.Contains("<option value=1>Country", body)
             Assert.Contains("<option value=2>Position", body)
         Next
-        Dim country = Db.Unique("Land"), pos = NextId("Position")
+        Dim country = Db.Unique("Land"), pos = Db.NextId("Position")
         Dim r = b.Page("SaveDynamicLookup.aspx", "LookupID", "1", "LookupRS", "0|" & country & "|Insert::")
-        Assert.Equal("EXECUTED", Field(r, "Flag"))
+        Assert.Equal("EXECUTED", r.Field("Flag"))
         Dim id = CStr(Db.Scalar("SELECT countryid FROM dbo.lu_country WHERE country = @c", "c", country))
         b.Page("SaveDynamicLookup.aspx", "LookupID", "1", "LookupRS", id & "|" & country & "x|Update::")
         b.Page("SaveDynamicLookup.aspx", "LookupID", "2", "LookupRS", pos & "|Clerk" & pos & "|Insert::1|Director|None::")

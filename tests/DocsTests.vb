@@ -2,11 +2,6 @@
 Public Class DocsTests
     Private Const Missing = "<script>alert('Error. file does not exist.');</script>"
 
-    Private Shared Function Field(r As Reply, name As String) As String
-        Dim m = Regex.Match(r.Body, "<input[^>]*name=""" & name & """[^>]*>")
-        Return HttpUtility.HtmlDecode(Regex.Match(m.Value, "value=""([^""]*)""").Groups(1).Value)
-    End Function
-
     ' Change requests 1999999001.. with the titles and creation times given; earlier ones of these tests go first.
     Private Shared Sub Requests(ParamArray rows() As Object)
         Db.Exec("DELETE FROM dbo.changerequest WHERE changerequestid > 1999999000 OR datecreated < '1990-01-01'")
@@ -52,7 +47,7 @@ Public Class DocsTests
                         "<td width='60%'><b class='main'>" & u & " &lt;b&gt;&amp;</b></td>" & vbCrLf &
                         "<td width='60%'><b class='main'>3/2/1980 9:00:00 AM</b></td>", r.Body)
         Assert.Contains("onclick=""SetSelection(this, 1999999002);""", r.Body)
-        Assert.Equal("RequestFrm", Field(r, "FormSelected"))
+        Assert.Equal("RequestFrm", r.Field("FormSelected"))
     End Sub
 
     <Fact> Public Sub EachConditionNarrowsStringNumberAndDateSearches()
@@ -88,10 +83,10 @@ Public Class DocsTests
         Dim b = Browser.Admin()
         Dim data = Enumerable.Range(0, 300).Select(Function(i) CByte(i Mod 256)).ToArray()
         Dim r = Upload(b, "C:\My files\a b.bin", data)
-        Assert.Equal("EXECUTED", Field(r, "Flag"))
-        Assert.Equal("a b.bin", Field(r, "DocumentName"))
-        Assert.Equal("1", Field(r, "UserID"))
-        Dim id = Field(r, "TempDocumentID")
+        Assert.Equal("EXECUTED", r.Field("Flag"))
+        Assert.Equal("a b.bin", r.Field("DocumentName"))
+        Assert.Equal("1", r.Field("UserID"))
+        Dim id = r.Field("TempDocumentID")
         Dim g = b.Page("GetTempFile.aspx?ID=" & id & "&Filename=a+b.bin")
         Assert.Equal(data, g.Bytes)
         Assert.StartsWith("application/x-rx", g.ContentType)
@@ -102,7 +97,7 @@ Public Class DocsTests
 
     <Fact> Public Sub ClearTempDocumentRemovesTheListedTempDocuments()
         Dim b = Browser.Admin()
-        Dim ids = {"x.txt", "y.txt", "z.txt"}.Select(Function(n) Field(Upload(b, n, {1, 2, 3}), "TempDocumentID")).ToArray()
+        Dim ids = {"x.txt", "y.txt", "z.txt"}.Select(Function(n) Upload(b, n, {1, 2, 3}).Field("TempDocumentID")).ToArray()
         Assert.Equal(200, b.Page("ClearTempDocument.aspx?TempDocumentList=" & ids(0) & "|" & ids(1)).Status)
         Assert.Equal(Missing, b.Page("GetTempFile.aspx?ID=" & ids(0) & "&Filename=x.txt").Body)
         Assert.Equal(Missing, b.Page("GetTempFile.aspx?ID=" & ids(1) & "&Filename=y.txt").Body)
@@ -115,14 +110,14 @@ Public Class DocsTests
     <Fact> Public Sub GetFileReturnsADocumentAttachedThroughSaveProjectFrm()
         Dim b = Browser.Admin()
         Dim data = Text.Encoding.UTF8.GetBytes("project plan" & vbCrLf)
-        Dim t = Field(Upload(b, "plan.txt", data), "TempDocumentID")
+        Dim t = Upload(b, "plan.txt", data).Field("TempDocumentID")
         Dim p = CStr(Db.Scalar("SELECT idvalue FROM dbo.sa_GetNextID('ProjectID')"))
         Dim d = CStr(Db.Scalar("SELECT idvalue FROM dbo.sa_GetNextID('DocumentID')"))
         Dim save = Function(action As String, doc As String) b.Page("SaveProjectFrm.aspx", "RSPrimaryID", p, "ProjectName", Db.Unique("Doc"),
             "ActionType", action, "ProjectType", "-1", "Description", "", "ClientRS", "", "AreaRS", "", "VersionRS", "", "ContactRS", "",
             "UserRS", "", "DocumentRS", doc)
         Dim r = save("Insert", d & "|" & t & "|0|0|plan.txt|The plan|||Insert")
-        Assert.Equal("EXECUTED", Field(r, "Flag"))
+        Assert.Equal("EXECUTED", r.Field("Flag"))
         Dim g = b.Page("GetFile.aspx?ID=" & d & "&Filename=plan.txt")
         Assert.Equal(data, g.Bytes)
         Assert.StartsWith("application/x-rx", g.ContentType)

@@ -39,6 +39,12 @@
         End Get
     End Property
 
+    ' The value of a hidden field that a save page sends back ("" when absent).
+    Public Function Field(name As String) As String
+        Dim m = Regex.Match(Body, "<input[^>]*name=""" & name & """[^>]*>")
+        Return HttpUtility.HtmlDecode(Regex.Match(m.Value, "value=""([^""]*)""").Groups(1).Value)
+    End Function
+
     ' Status, location and body: handy as an assertion message.
     Public Overrides Function ToString() As String
         Return Status & " " & Location & vbLf & Body
@@ -353,6 +359,11 @@ Public Class Db
             t.Load(r)
         End Using
         Return t
+    End Function
+
+    ' The next ID under a name, as GetNextID.aspx hands it out: Db.NextId("ProjectID").
+    Public Shared Function NextId(name As String) As Integer
+        Return CInt(Scalar("SELECT idvalue FROM dbo.sa_GetNextID(@n)", "n", name))
     End Function
 
     ' A name no other test uses: prefix & a number (keep prefix short: user names hold 30 characters).

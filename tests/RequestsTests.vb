@@ -1,15 +1,5 @@
 ' Change requests, workflow events and the project tree (issue 6), run behind the expiry check.
 Public Class RequestsTests
-    Private Shared Function NextId(name As String) As Integer
-        Return CInt(Db.Scalar("SELECT idvalue FROM dbo.sa_GetNextID(@n)", "n", name))
-    End Function
-
-    ' The value of a hidden field that a save page sends back.
-    Private Shared Function Field(r As Reply, name As String) As String
-        Dim m = Regex.Match(r.Body, "<input[^>]*name=""" & name & """[^>]*>")
-        Return HttpUtility.HtmlDecode(Regex.Match(m.Value, "value=""([^""]*)""").Groups(1).Value)
-    End Function
-
     ' The value of a script variable a page writes: var Name = '...';
     Private Shared Function Var(r As Reply, name As String) As String
         Return Regex.Match(r.Body, "var " & name & " = '([^']*)';").Groups(1).Value
@@ -29,8 +19,8 @@ Public Class RequestsTests
     ' A request type whose workflow starts New at Review: Go leads to Fix (In Progress), Fix's Done ends it (Resolved).
     ' Returns {type, event, review, fix, go, done}.
     Private Shared Function Workflow() As Integer()
-        Dim e = NextId("LUEventID"), s1 = NextId("LUEventDetailID"), s2 = NextId("LUEventDetailID")
-        Dim o1 = NextId("LUEventDetailOutcomeID"), o2 = NextId("LUEventDetailOutcomeID")
+        Dim e = Db.NextId("LUEventID"), s1 = Db.NextId("LUEventDetailID"), s2 = Db.NextId("LUEventDetailID")
+        Dim o1 = Db.NextId("LUEventDetailOutcomeID"), o2 = Db.NextId("LUEventDetailOutcomeID")
         Db.Exec("INSERT INTO dbo.luevent VALUES (@e, @n, 1, @s)", "e", e, "n", "Ev" & e, "s", s1)
         Db.Exec("INSERT INTO dbo.lueventdetail VALUES (@a, @e, 'Review', 2, @x, 1, true, false), (@b, @e, 'Fix', 3, @y, 2, false, true)",
                 "a", s1, "b", s2, "e", e, "x", o1, "y", o2)
@@ -42,12 +32,12 @@ Public Class RequestsTests
 
     ' A project with a version, an area, an assignee and an environment variable: {project, version, area, contact, variable}.
     Private Shared Function Project() As Integer()
-        Dim p = NextId("ProjectID"), v = NextId("VersionID"), a = NextId("AreaID"), k = NextId("ClientContactID")
+        Dim p = Db.NextId("ProjectID"), v = Db.NextId("VersionID"), a = Db.NextId("AreaID"), k = Db.NextId("ClientContactID")
         Db.Exec("INSERT INTO dbo.project VALUES (@p, @n, NULL, '')", "p", p, "n", "Prj" & p)
         Db.Exec("INSERT INTO dbo.projectversion (versionid, projectid, version) VALUES (@v, @p, '1.0')", "v", v, "p", p)
         Db.Exec("INSERT INTO dbo.projectarea VALUES (@a, @p, 'Core')", "a", a, "p", p)
         Db.Exec("INSERT INTO dbo.clientcontact (clientcontactid, firstname, lastname) VALUES (@k, 'Jane', 'Doe')", "k", k)
-        Db.Exec("INSERT INTO dbo.projectuser VALUES (@u, @p, @k, NULL, NULL, true, 1)", "u", NextId("ProjectUserID"), "p", p, "k", k)
+        Db.Exec("INSERT INTO dbo.projectuser VALUES (@u, @p, @k, NULL, NULL, true, 1)", "u", Db.NextId("ProjectUserID"), "p", p, "k", k)
         Dim ev = CInt(Db.Scalar("INSERT INTO dbo.environmentvar SELECT max(environmentvarid) + 1, 'OS' FROM dbo.environmentvar RETURNING environmentvarid"))
         Return {p, v, a, k, ev}
     End Function
@@ -65,7 +55,7 @@ Public Class RequestsTests
 
     ' A new request saved through the page, starting its workflow as LU_RequestType sets it up.
     Private Shared Function NewRequest(b As Browser, w As Integer(), p As Integer(), ParamArray more() As String) As Integer
-        Dim cr = NextId("ChangeRequestID")
+        Dim cr = Db.NextId("ChangeRequestID")
         SaveRequest(b, cr, "Req" & cr, "Insert", w, p, Var(b.Page("LU_RequestType.aspx?RequestTypeID=" & w(0)), "EventProcessRS"), more)
         Return cr
     End Function
@@ -95,8 +85,8 @@ Public Class RequestsTests
 
     <Fact> Public Sub SaveEventStoresTheWorkflowAndProcessEventReadsItBack()
         Dim b = Browser.Admin()
-        Dim e = NextId("LUEventID"), s1 = NextId("LUEventDetailID"), s2 = NextId("LUEventDetailID")
-        Dim o1 = NextId("LUEventDetailOutcomeID"), o2 = NextId("LUEventDetailOutcomeID"), n = NextId("EventOutcomeNotifyID")
+        Dim e = Db.NextId("LUEventID"), s1 = Db.NextId("LUEventDetailID"), s2 = Db.NextId("LUEventDetailID")
+        Dim o1 = Db.NextId("LUEventDetailOutcomeID"), o2 = Db.NextId("LUEventDetailOutcomeID"), n = Db.NextId("EventOutcomeNotifyID")
         Dim name = Db.Unique("Ev")
         Dim save = Function(id As Integer, nm As String, action As String, steps As String, outcomes As String, notes As String)
                        Return b.Page("SaveEventFrm.aspx", "LUEventID", CStr(id), "EventEdit", nm, "ActionType", action, "InitialStatusID", "2",
@@ -104,8 +94,8 @@ Public Class RequestsTests
                    End Function
         Dim r = save(e, name, "Insert", s1 & "|" & e & "|Review|2|" & o1 & "|1|true|false|Insert::" & s2 & "|" & e & "|Fix|3|" & o2 & "|2|false|true|Insert",
                      o1 & "|" & s1 & "|Go|" & s2 & "|3|Insert::" & o2 & "|" & s2 & "|Done|0|4|Insert", n & "|" & o1 & "|1|2|1|Insert")
-        Assert.Equal("EXECUTED", Field(r, "Flag"))
-        Assert.Equal(CStr(e), Field(r, "LUEventID"))
+        Assert.Equal("EXECUTED", r.Field("Flag"))
+        Assert.Equal(CStr(e), r.Field("LUEventID"))
         r = b.Page("ProcessEvent.aspx?LUEventID=" & e)
         Assert.Contains("var EventStr = '" & name & "';", r.Body)
         Assert.Contains("var InitialStatusID = '2';", r.Body)
@@ -124,10 +114,10 @@ Public Class RequestsTests
         Assert.Equal(n & "|" & o1 & "|0|3|2|None", Var(r, "EventNotificationRS"))
 
         ' a name another event has (in any case): Exist, nothing saved
-        Dim e2 = NextId("LUEventID"), s3 = NextId("LUEventDetailID")
+        Dim e2 = Db.NextId("LUEventID"), s3 = Db.NextId("LUEventDetailID")
         r = save(e2, (name & "B").ToUpper(), "Insert", s3 & "|" & e2 & "|Other|1|0|1|false|false|Insert", "", "")
-        Assert.Equal("Exist", Field(r, "ActionType"))
-        Assert.Equal("EXECUTED", Field(r, "Flag"))
+        Assert.Equal("Exist", r.Field("ActionType"))
+        Assert.Equal("EXECUTED", r.Field("Flag"))
         Assert.Equal(0, CInt(Db.Scalar("SELECT count(*) FROM dbo.luevent WHERE lueventid = @e", "e", e2)))
         Assert.Equal(0, CInt(Db.Scalar("SELECT count(*) FROM dbo.lueventdetail WHERE lueventdetailid = @s", "s", s3)))
     End Sub
@@ -151,14 +141,14 @@ Public Class RequestsTests
         Dim uid As Integer
         Dim b = NewBrowser(uid)
         Dim w = Workflow(), p = Project()
-        Dim cr = NextId("ChangeRequestID"), d = NextId("DocumentID")
+        Dim cr = Db.NextId("ChangeRequestID"), d = Db.NextId("DocumentID")
         Dim t = CInt(Db.Scalar("SELECT id FROM dbo.Web_AddTempDocument('x', 'text/plain', 'spec.txt', 1, '\x41')"))
         Dim r = SaveRequest(b, cr, "Req" & cr, "Insert", w, p, Var(b.Page("LU_RequestType.aspx?RequestTypeID=" & w(0)), "EventProcessRS"),
                             "RSEnvironment", p(4) & "|" & cr & "|OS|Linux|Insert",
                             "RSDocument", d & "|" & t & "|" & cr & "|" & p(0) & "|" & p(1) & "|spec.txt|Spec||" & "|Insert")
-        Assert.Equal("EXECUTED", Field(r, "Flag"))
-        Assert.Equal(CStr(cr), Field(r, "RSPrimaryID"))
-        Assert.Equal("", Field(r, "RecordLockedBy"))
+        Assert.Equal("EXECUTED", r.Field("Flag"))
+        Assert.Equal(CStr(cr), r.Field("RSPrimaryID"))
+        Assert.Equal("", r.Field("RecordLockedBy"))
         Dim row = Db.Rows("SELECT * FROM dbo.changerequest WHERE changerequestid = @c", "c", cr).Rows(0)
         Assert.Equal(1, row("statusid"))
         Assert.Equal(uid, row("createdby"))
@@ -198,7 +188,7 @@ Public Class RequestsTests
 
         ' Go: In Progress, Fix opens with its own outcomes, Review goes to the history with the user and date
         r = SaveRequest(b, cr, "Req" & cr, "Update", w, p, Processed(open, w(4), "True", "looks fine"), "CurrentEventID", ev)
-        Assert.Equal("EXECUTED", Field(r, "Flag"))
+        Assert.Equal("EXECUTED", r.Field("Flag"))
         r = read()
         Assert.Contains("Panel.WriteText('RequestEventLbl', ""<b class='bold'>In Progress</b>"");", r.Body)
         Assert.Matches("^\d+\|Fix\|" & w(5) & "\|", Var(r, "EventProcessRS"))
@@ -222,10 +212,10 @@ Public Class RequestsTests
         Dim cr = NewRequest(b, w, p)
         Dim events = Db.Scalar("SELECT count(*) FROM dbo.event")
         ' a title another request has (in any case), on Insert: Exist, nothing saved
-        Dim cr2 = NextId("ChangeRequestID")
+        Dim cr2 = Db.NextId("ChangeRequestID")
         Dim r = SaveRequest(b, cr2, ("Req" & cr).ToUpper(), "Insert", w, p, "-1|Review|" & w(4) & "|x|||1|0|" & w(1) & "|1|true|false|Insert")
-        Assert.Equal("Exist", Field(r, "ActionType"))
-        Assert.Equal("EXECUTED", Field(r, "Flag"))
+        Assert.Equal("Exist", r.Field("ActionType"))
+        Assert.Equal("EXECUTED", r.Field("Flag"))
         Assert.Equal(0, CInt(Db.Scalar("SELECT count(*) FROM dbo.changerequest WHERE changerequestid = @c", "c", cr2)))
         Assert.Equal(events, Db.Scalar("SELECT count(*) FROM dbo.event"))
 
@@ -233,7 +223,7 @@ Public Class RequestsTests
         Dim other As New Browser
         other.Logon(CStr(Db.Scalar("SELECT username FROM dbo.users WHERE userid = @u", "u", uid)), "pw")
         r = SaveRequest(other, cr2, "New" & cr2, "Insert", w, p, "-1|Review|" & w(4) & "|x|||1|0|" & w(1) & "|1|true|false|Insert")
-        Assert.Equal(Db.Scalar("SELECT username FROM dbo.users WHERE userid = @u", "u", uid), Field(r, "RecordLockedBy"))
+        Assert.Equal(Db.Scalar("SELECT username FROM dbo.users WHERE userid = @u", "u", uid), r.Field("RecordLockedBy"))
         Assert.Equal(0, CInt(Db.Scalar("SELECT count(*) FROM dbo.changerequest WHERE changerequestid = @c", "c", cr2)))
         Assert.Equal(events, Db.Scalar("SELECT count(*) FROM dbo.event"))
     End Sub
@@ -263,7 +253,7 @@ Public Class RequestsTests
         Dim uid As Integer
         Dim b = NewBrowser(uid)
         Dim w = Workflow(), p = Project()
-        Dim v2 = NextId("VersionID"), a2 = NextId("AreaID"), r1 = NextId("ChangeRequestID"), r2 = NextId("ChangeRequestID")
+        Dim v2 = Db.NextId("VersionID"), a2 = Db.NextId("AreaID"), r1 = Db.NextId("ChangeRequestID"), r2 = Db.NextId("ChangeRequestID")
         Db.Exec("INSERT INTO dbo.projectversion (versionid, projectid, version) VALUES (@v, @p, '2.0')", "v", v2, "p", p(0))
         Db.Exec("INSERT INTO dbo.projectarea VALUES (@a, @p, 'Web')", "a", a2, "p", p(0))
         Db.Exec("INSERT INTO dbo.changerequest (changerequestid, title, requesttypeid, projectid, versionid, areaid, statusid) VALUES " &

@@ -1,10 +1,5 @@
 ' Users, security and settings (issue 4), run behind the expiry check.
 Public Class UsersTests
-    Private Shared Function Field(r As Reply, name As String) As String
-        Dim m = Regex.Match(r.Body, "<input[^>]*name=""" & name & """[^>]*>")
-        Return HttpUtility.HtmlDecode(Regex.Match(m.Value, "value=""([^""]*)""").Groups(1).Value)
-    End Function
-
     ' A new user of security level 2 with password "pw", logged on.
     Private Shared Function NewBrowser(ByRef name As String, ByRef id As Integer) As Browser
         name = Db.Unique("us")
@@ -52,26 +47,26 @@ Public Class UsersTests
         Dim a = Browser.Admin()
         Dim form = Db.Unique("Frm")
         Dim r = b.Page("SystemCheckRecordLock.aspx?IDName=" & form & "&IDValue=7")
-        Assert.Equal("", Field(r, "RecordLockedBy"))
-        Assert.Equal(form, Field(r, "FrmName"))
-        Assert.Equal("EXECUTED", Field(r, "Flag"))
-        Assert.Equal(name, Field(a.Page("SystemCheckRecordLock.aspx?IDName=" & form & "&IDValue=7"), "RecordLockedBy"))
-        Assert.Equal("", Field(a.Page("SystemCheckRecordLock.aspx?IDName=" & form & "&IDValue=8"), "RecordLockedBy"))
-        Assert.Equal("", Field(b.Page("SystemCheckRecordLock.aspx?IDName=" & form & "&IDValue=9"), "RecordLockedBy"))
-        Assert.Equal("", Field(a.Page("SystemCheckRecordLock.aspx?IDName=" & form & "&IDValue=7"), "RecordLockedBy"))
-        Assert.Equal("admin", Field(b.Page("SystemCheckRecordLock.aspx?IDName=" & form & "&IDValue=7"), "RecordLockedBy"))
+        Assert.Equal("", r.Field("RecordLockedBy"))
+        Assert.Equal(form, r.Field("FrmName"))
+        Assert.Equal("EXECUTED", r.Field("Flag"))
+        Assert.Equal(name, a.Page("SystemCheckRecordLock.aspx?IDName=" & form & "&IDValue=7").Field("RecordLockedBy"))
+        Assert.Equal("", a.Page("SystemCheckRecordLock.aspx?IDName=" & form & "&IDValue=8").Field("RecordLockedBy"))
+        Assert.Equal("", b.Page("SystemCheckRecordLock.aspx?IDName=" & form & "&IDValue=9").Field("RecordLockedBy"))
+        Assert.Equal("", a.Page("SystemCheckRecordLock.aspx?IDName=" & form & "&IDValue=7").Field("RecordLockedBy"))
+        Assert.Equal("admin", b.Page("SystemCheckRecordLock.aspx?IDName=" & form & "&IDValue=7").Field("RecordLockedBy"))
         Db.Exec("SELECT pg_terminate_backend(spid) FROM dbo.recordlock WHERE idname = @f AND idvalue = 7", "f", form)
         Threading.Thread.Sleep(500)
-        Assert.Equal("", Field(Browser.Admin().Page("SystemCheckRecordLock.aspx?IDName=" & form & "&IDValue=7"), "RecordLockedBy"))
+        Assert.Equal("", Browser.Admin().Page("SystemCheckRecordLock.aspx?IDName=" & form & "&IDValue=7").Field("RecordLockedBy"))
     End Sub
 
     <Fact> Public Sub GetNextIDGivesSuccessiveIDsPerName()
         Dim b = Browser.Admin()
         Dim n = Db.Unique("ID")
         Dim r = b.Page("GetNextID.aspx?IDName=" & n & "&ParentWin=Panel")
-        Assert.Equal({n, "1", "Panel"}, {Field(r, "IDNameRS"), Field(r, "IDValueRS"), Field(r, "ParentWinRS")})
-        Assert.Equal("2", Field(b.Page("GetNextID.aspx?IDName=" & n & "&ParentWin=Panel"), "IDValueRS"))
-        Dim u = CInt(Field(b.Page("GetNextID.aspx?IDName=UserID&ParentWin=Panel"), "IDValueRS"))
+        Assert.Equal({n, "1", "Panel"}, {r.Field("IDNameRS"), r.Field("IDValueRS"), r.Field("ParentWinRS")})
+        Assert.Equal("2", b.Page("GetNextID.aspx?IDName=" & n & "&ParentWin=Panel").Field("IDValueRS"))
+        Dim u = CInt(b.Page("GetNextID.aspx?IDName=UserID&ParentWin=Panel").Field("IDValueRS"))
         Assert.True(u > CInt(Db.Scalar("SELECT max(userid) FROM dbo.users")))
     End Sub
 
@@ -129,7 +124,7 @@ Public Class UsersTests
         Dim name = Db.Unique("nu")
         Dim id = CInt(Db.Scalar("SELECT idvalue FROM dbo.sa_GetNextID('UserID')"))
         Dim r = SaveUser(b, id, name, "Insert", "2", "-2", "-1", "false", "false")
-        Assert.Equal({"EXECUTED", "", "Insert"}, {Field(r, "Flag"), Field(r, "RecordLockedBy"), Field(r, "ActionType")})
+        Assert.Equal({"EXECUTED", "", "Insert"}, {r.Field("Flag"), r.Field("RecordLockedBy"), r.Field("ActionType")})
         Assert.Equal("/SystemChangePassword.aspx?isDialog=false", New Browser().Logon(name, "").Location)
         Assert.Equal(4L, Db.Scalar("SELECT count(*) FROM dbo.nodelevel WHERE userid = @i", "i", id))
         Db.Exec("UPDATE dbo.users SET password = @p, resetpassword = false WHERE userid = @i", "p", Db.Md5("pw"), "i", id)
@@ -147,11 +142,11 @@ Public Class UsersTests
         Dim b = Browser.Admin()
         Dim newId = CInt(Db.Scalar("SELECT idvalue FROM dbo.sa_GetNextID('UserID')"))
         Dim r = SaveUser(b, newId, name.ToUpper(), "Insert", "2", "-2", "-1", "false", "false")
-        Assert.Equal({"EXECUTED", "Exist"}, {Field(r, "Flag"), Field(r, "ActionType")})
+        Assert.Equal({"EXECUTED", "Exist"}, {r.Field("Flag"), r.Field("ActionType")})
         Assert.Equal(0L, Db.Scalar("SELECT count(*) FROM dbo.users WHERE userid = @i", "i", newId))
         other.Page("SystemCheckRecordLock.aspx?IDName=UserFrm&IDValue=" & id)
         r = SaveUser(b, id, name, "Update", "1", "-2", "-1", "true", "false")
-        Assert.Equal({"EXECUTED", name}, {Field(r, "Flag"), Field(r, "RecordLockedBy")})
+        Assert.Equal({"EXECUTED", name}, {r.Field("Flag"), r.Field("RecordLockedBy")})
         Assert.Equal(2, Db.Scalar("SELECT securitylevel FROM dbo.users WHERE userid = @i", "i", id))
     End Sub
 
@@ -166,7 +161,7 @@ Public Class UsersTests
         Assert.Contains("SetValue(document.UserOptionFrm.DateTimeFormatCmb, 'en-US');", r.Body)
         rs = String.Format("{1}|{2}|3|True|2|Area::{0}|{2}|2|False|3|Version", ids(0), ids(1), id)
         r = b.Page("SaveUserOptionFrm.aspx", "UserOptionRS", rs, "DateFormatValue", "en-AU")
-        Assert.Equal("EXECUTED", Field(r, "Flag"))
+        Assert.Equal("EXECUTED", r.Field("Flag"))
         Assert.Equal("en-AU", b.Session("DateFormat"))
         r = b.Page("FrmUserOption.aspx")
         Assert.Contains("'" & String.Format("{0}|{4}|3|True|2|Area::{1}|{4}|2|False|3|Version::{2}|{4}|4|True|4|Request Type::{3}|{4}|5|True|5|Status", ids(1), ids(0), ids(2), ids(3), id) & "'", r.Body)
