@@ -2,7 +2,7 @@
 <html>
 <head><title>Event</title>
 <script>
-var RoleRS = '<%# RoleRS %>';
+var RoleRS = '<%# HttpUtility.JavaScriptStringEncode(RoleRS) %>';
 </script>
 </head>
 <body>

@@ -3,7 +3,7 @@
 <head><title>User</title>
 <script>
 <%# aSecurityLevel %>
-var ClientContactRS = '<%# ClientContactRS %>';
+var ClientContactRS = '<%# HttpUtility.JavaScriptStringEncode(ClientContactRS) %>';
 </script>
 </head>
 <body>

@@ -2,7 +2,7 @@
 <html>
 <head><title>User Option</title>
 <script>
-var NodeLevelRS = '<%# NodeLevelRS %>';
+var NodeLevelRS = '<%# HttpUtility.JavaScriptStringEncode(NodeLevelRS) %>';
 </script>
 </head>
 <body>

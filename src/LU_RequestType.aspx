@@ -2,7 +2,7 @@
 <html>
 <body>
 <script>
-var EventProcessRS = '<%# EventProcessRS %>';
+var EventProcessRS = '<%# HttpUtility.JavaScriptStringEncode(EventProcessRS) %>';
 var LUEventID = '<%# PStrLUEvent %>';
 <%# PStrScript %>
 <%# OutcomeList %>

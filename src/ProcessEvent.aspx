@@ -3,12 +3,12 @@
 <body>
 <script>
 var LUEventID = '<%# LUEventID %>';
-var EventStr = '<%# EventStr %>';
+var EventStr = '<%# HttpUtility.JavaScriptStringEncode(EventStr) %>';
 var InitialStatusID = '<%# InitialStatusID %>';
 var InitialLUEventDetailID = '<%# InitialLUEventDetailID %>';
-var EventDetailRS = '<%# EventDetailRS %>';
-var EventOutcomeRS = '<%# EventOutcomeRS %>';
-var EventNotificationRS = '<%# EventNotificationRS %>';
+var EventDetailRS = '<%# HttpUtility.JavaScriptStringEncode(EventDetailRS) %>';
+var EventOutcomeRS = '<%# HttpUtility.JavaScriptStringEncode(EventOutcomeRS) %>';
+var EventNotificationRS = '<%# HttpUtility.JavaScriptStringEncode(EventNotificationRS) %>';
 </script>
 </body>
 </html>

@@ -3,10 +3,10 @@
 <body>
 <script>
 var ChangeRequestID = '<%# ChangeRequestID %>';
-var EnvironmentRS = '<%# EnvironmentRS %>';
-var EventProcessRS = '<%# EventProcessRS %>';
-var EventHistoryRS = '<%# EventHistoryRS %>';
-var DocumentRS = '<%# DocumentRS %>';
+var EnvironmentRS = '<%# HttpUtility.JavaScriptStringEncode(EnvironmentRS) %>';
+var EventProcessRS = '<%# HttpUtility.JavaScriptStringEncode(EventProcessRS) %>';
+var EventHistoryRS = '<%# HttpUtility.JavaScriptStringEncode(EventHistoryRS) %>';
+var DocumentRS = '<%# HttpUtility.JavaScriptStringEncode(DocumentRS) %>';
 <%# ChangeRequestDetail %>
 <%# LU_Process %>
 <%# OutcomeList %>

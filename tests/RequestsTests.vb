@@ -1,8 +1,8 @@
 ' Change requests, workflow events and the project tree (issue 6), run behind the expiry check.
 Public Class RequestsTests
-    ' The value of a script variable a page writes: var Name = '...';
+    ' The decoded value of a script variable a page writes: var Name = '...';
     Private Shared Function Var(r As Reply, name As String) As String
-        Return Regex.Match(r.Body, "var " & name & " = '([^']*)';").Groups(1).Value
+        Return Regex.Unescape(Regex.Match(r.Body, "var " & name & " = '([^']*)';").Groups(1).Value)
     End Function
 
     ' A new user (with the default tree levels) logged on in its own session; the request form's lock is per user.
@@ -87,7 +87,7 @@ Public Class RequestsTests
         Dim b = Browser.Admin()
         Dim e = Db.NextId("LUEventID"), s1 = Db.NextId("LUEventDetailID"), s2 = Db.NextId("LUEventDetailID")
         Dim o1 = Db.NextId("LUEventDetailOutcomeID"), o2 = Db.NextId("LUEventDetailOutcomeID"), n = Db.NextId("EventOutcomeNotifyID")
-        Dim name = Db.Unique("Ev")
+        Dim name = Db.Unique("Manager's ")
         Dim save = Function(id As Integer, nm As String, action As String, steps As String, outcomes As String, notes As String)
                        Return b.Page("SaveEventFrm.aspx", "LUEventID", CStr(id), "EventEdit", nm, "ActionType", action, "InitialStatusID", "2",
                                      "InitialLUEventDetailID", CStr(s1), "RSEventDetail", steps, "RSEventOutcome", outcomes, "RSEventNotify", notes)
@@ -97,7 +97,7 @@ Public Class RequestsTests
         Assert.Equal("EXECUTED", r.Field("Flag"))
         Assert.Equal(CStr(e), r.Field("LUEventID"))
         r = b.Page("ProcessEvent.aspx?LUEventID=" & e)
-        Assert.Contains("var EventStr = '" & name & "';", r.Body)
+        Assert.Equal(name, Var(r, "EventStr"))
         Assert.Contains("var InitialStatusID = '2';", r.Body)
         Assert.Contains("var InitialLUEventDetailID = '" & s1 & "';", r.Body)
         Assert.Equal(s1 & "|" & e & "|Review|2|" & o1 & "|1|true|false|None::" & s2 & "|" & e & "|Fix|3|" & o2 & "|2|false|true|None", Var(r, "EventDetailRS"))
@@ -108,7 +108,7 @@ Public Class RequestsTests
         save(e, name & "b", "Update", s1 & "|" & e & "|Changed|9|" & o1 & "|1|true|false|None::" & s2 & "|" & e & "|Fix it|4|" & o2 & "|3|true|false|Update",
              o2 & "|" & s2 & "|Done|0|4|Delete", n & "|" & o1 & "|0|3|2|Update")
         r = b.Page("ProcessEvent.aspx?LUEventID=" & e)
-        Assert.Contains("var EventStr = '" & name & "b';", r.Body)
+        Assert.Equal(name & "b", Var(r, "EventStr"))
         Assert.Equal(s1 & "|" & e & "|Review|2|" & o1 & "|1|true|false|None::" & s2 & "|" & e & "|Fix it|4|" & o2 & "|3|true|false|None", Var(r, "EventDetailRS"))
         Assert.Equal(o1 & "|" & s1 & "|Go|" & s2 & "|3|None", Var(r, "EventOutcomeRS"))
         Assert.Equal(n & "|" & o1 & "|0|3|2|None", Var(r, "EventNotificationRS"))
@@ -178,16 +178,17 @@ Public Class RequestsTests
         Dim read = Function() b.Page("ProcessRequest.aspx?ChangeRequestID=" & cr)
         Dim open = Var(read(), "EventProcessRS")
         Dim step1 = open.Split("|"c)(0)
+        Dim said = "User can't log in" & vbCrLf & "first look"
 
         ' not processed, or with an outcome of another step: the step stays open (its notes kept), the status stays
-        SaveRequest(b, cr, "Req" & cr, "Update", w, p, Processed(open, w(4), "False", "first look"), "CurrentEventID", ev)
-        SaveRequest(b, cr, "Req" & cr, "Update", w, p, Processed(open, w(5), "True", "first look"), "CurrentEventID", ev)
+        SaveRequest(b, cr, "Req" & cr, "Update", w, p, Processed(open, w(4), "False", said), "CurrentEventID", ev)
+        SaveRequest(b, cr, "Req" & cr, "Update", w, p, Processed(open, w(5), "True", said), "CurrentEventID", ev)
         Dim r = read()
-        Assert.Equal(step1 & "|Review|" & w(4) & "||first look|inside||False|-1|-1|true|false|None", Var(r, "EventProcessRS"))
+        Assert.Equal(step1 & "|Review|" & w(4) & "||" & said & "|inside||False|-1|-1|true|false|None", Var(r, "EventProcessRS"))
         Assert.Contains("<b class='bold'>New</b>", r.Body)
 
         ' Go: In Progress, Fix opens with its own outcomes, Review goes to the history with the user and date
-        r = SaveRequest(b, cr, "Req" & cr, "Update", w, p, Processed(open, w(4), "True", "looks fine"), "CurrentEventID", ev)
+        r = SaveRequest(b, cr, "Req" & cr, "Update", w, p, Processed(open, w(4), "True", "it's fine"), "CurrentEventID", ev)
         Assert.Equal("EXECUTED", r.Field("Flag"))
         r = read()
         Assert.Contains("Panel.WriteText('RequestEventLbl', ""<b class='bold'>In Progress</b>"");", r.Body)
@@ -195,7 +196,7 @@ Public Class RequestsTests
         Assert.Contains("Panel.AddComboItem(Panel.RequestFrm.OutcomeCmb, " & w(5) & ", 'Done');", r.Body)
         Dim who = CStr(Db.Scalar("SELECT username FROM dbo.users WHERE userid = @u", "u", uid))
         Assert.Matches("\|\d+/\d+/\d{4}\|None$", Var(r, "EventHistoryRS"))
-        Assert.StartsWith(step1 & "|looks fine|inside|Review|" & ev & "|" & who & "|", Var(r, "EventHistoryRS"))
+        Assert.StartsWith(step1 & "|it's fine|inside|Review|" & ev & "|" & who & "|", Var(r, "EventHistoryRS"))
 
         ' Done ends the workflow: Resolved, no open step, two steps in the history
         SaveRequest(b, cr, "Req" & cr, "Update", w, p, Processed(Var(r, "EventProcessRS"), w(5), "True", "fixed"), "CurrentEventID", ev)
