@@ -65,7 +65,7 @@ Public Class [Global]
 
     Sub Session_End(ByVal sender As Object, ByVal e As EventArgs)
         ' Fires when the session ends
-
+        CloseDBCon(Session("DBCon"))
     End Sub
 
     Sub Application_End(ByVal sender As Object, ByVal e As EventArgs)
@@ -177,7 +177,7 @@ Public Class [Global]
         intvalue = 0
 
         Try
-            Do While aString.Length >= intvalue
+            Do While aString.Length >= intvalue And inputByteArray.Length > 0
                 cStream.Write(inputByteArray, 0, Int(inputByteArray.Length))
                 intvalue = intvalue + mStream.Length
             Loop

@@ -87,11 +87,18 @@ Public Class LogonTests
     End Sub
 
     <Fact> Public Sub LogoutAbandonsTheSessionAndReturnsToLogon()
-        Dim b = Browser.Admin()
-        Assert.Equal(1, b.Session("aUserID"))
+        Dim name = Db.Unique("lt")
+        Dim id = Db.NewUser(name, "pw")
+        Dim c As New Browser, b As New Browser
+        b.Logon(name, "pw")
+        Assert.Equal(id, b.Session("aUserID"))
+        Dim spid = CStr(Db.Scalar("SELECT spid FROM dbo.session WHERE userid = @i", "i", id))
         Dim r = b.Pipeline("SystemLogout.aspx")
         Assert.Equal("/SystemLogon.aspx", r.Location)
         Assert.Null(b.Session("aUserID"))
         Assert.Null(b.Session("DBCon"))
+        ' the ended session closed its connection, so the next session takes it from the pool
+        c.Logon(name, "pw")
+        Assert.Equal(spid, CStr(Db.Scalar("SELECT string_agg(spid::text, ',') FROM dbo.session WHERE userid = @i", "i", id)))
     End Sub
 End Class
