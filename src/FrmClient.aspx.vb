@@ -30,7 +30,7 @@ Public Class FrmClient
 
         CountryList = ""
         For c = 0 To sa_CountryDS.Tables("Country").Rows.Count - 1
-            CountryList &= "<option value='" & sa_CountryDS.Tables("Country").Rows(c)("Country").ToString & "'>" & sa_CountryDS.Tables("Country").Rows(c)("Country").ToString & vbCrLf
+            CountryList &= "<option value='" & Server.HtmlEncode(sa_CountryDS.Tables("Country").Rows(c)("Country").ToString) & "'>" & Server.HtmlEncode(sa_CountryDS.Tables("Country").Rows(c)("Country").ToString) & vbCrLf
         Next c
 
 

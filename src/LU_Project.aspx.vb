@@ -70,7 +70,7 @@ Public Class LU_Project
         'Return LU
         LU_Process = LU_Process & "Panel.RequestFrm.VersionCmb.options.length = 1;" & vbCrLf
         For i = 0 To dsLU.Tables("Version").Rows.Count - 1
-            LU_Process = LU_Process & "Panel.AddComboItem(Panel.RequestFrm.VersionCmb, " & dsLU.Tables("Version").Rows(i).Item("VersionID").ToString & ", '" & dsLU.Tables("Version").Rows(i).Item("Version").ToString & "');" & vbCrLf
+            LU_Process = LU_Process & "Panel.AddComboItem(Panel.RequestFrm.VersionCmb, " & dsLU.Tables("Version").Rows(i).Item("VersionID").ToString & ", '" & HttpUtility.JavaScriptStringEncode(dsLU.Tables("Version").Rows(i).Item("Version").ToString) & "');" & vbCrLf
         Next
         '***End of version
 
@@ -89,7 +89,7 @@ Public Class LU_Project
         'Return LU
         LU_Process = LU_Process & "Panel.RequestFrm.AreaCmb.options.length = 1;" & vbCrLf
         For i = 0 To dsLU.Tables("Area").Rows.Count - 1
-            LU_Process = LU_Process & "Panel.AddComboItem(Panel.RequestFrm.AreaCmb, " & dsLU.Tables("Area").Rows(i).Item("AreaID").ToString & ", '" & dsLU.Tables("Area").Rows(i).Item("Area").ToString & "');" & vbCrLf
+            LU_Process = LU_Process & "Panel.AddComboItem(Panel.RequestFrm.AreaCmb, " & dsLU.Tables("Area").Rows(i).Item("AreaID").ToString & ", '" & HttpUtility.JavaScriptStringEncode(dsLU.Tables("Area").Rows(i).Item("Area").ToString) & "');" & vbCrLf
         Next
         '***End of area
 
@@ -108,7 +108,7 @@ Public Class LU_Project
         'Return LU
         LU_Process = LU_Process & "Panel.RequestFrm.AssignedToCmb.options.length = 1;" & vbCrLf
         For i = 0 To dsLU.Tables("AssignTo").Rows.Count - 1
-            LU_Process = LU_Process & "Panel.AddComboItem(Panel.RequestFrm.AssignedToCmb, " & dsLU.Tables("AssignTo").Rows(i).Item("ClientContactID").ToString & ", '" & dsLU.Tables("AssignTo").Rows(i).Item("ContactName").ToString & "');" & vbCrLf
+            LU_Process = LU_Process & "Panel.AddComboItem(Panel.RequestFrm.AssignedToCmb, " & dsLU.Tables("AssignTo").Rows(i).Item("ClientContactID").ToString & ", '" & HttpUtility.JavaScriptStringEncode(dsLU.Tables("AssignTo").Rows(i).Item("ContactName").ToString) & "');" & vbCrLf
         Next
 
         '***End of Assigr to

@@ -69,9 +69,9 @@ Public Class LU_RequestType
             PStrLUEvent = dsLU.Tables("Request").Rows(i).Item("LUEventID").ToString
 
             'Script to change the Status id and txt
-            PStrScript = "Panel.RequestFrm.EventEdit.value = '" & dsLU.Tables("Request").Rows(i).Item("Event").ToString & "';" & vbCrLf
+            PStrScript = "Panel.RequestFrm.EventEdit.value = '" & HttpUtility.JavaScriptStringEncode(dsLU.Tables("Request").Rows(i).Item("Event").ToString) & "';" & vbCrLf
             PStrScript = PStrScript & "Panel.RequestFrm.StatusID.value = " & dsLU.Tables("Request").Rows(i).Item("InitialStatusID").ToString & ";" & vbCrLf
-            PStrScript = PStrScript & "Panel.WriteText('RequestEventLbl', ""<b class='bold'>" & dsLU.Tables("Request").Rows(i).Item("Status").ToString & "</b>"");" & vbCrLf
+            PStrScript = PStrScript & "Panel.WriteText('RequestEventLbl', ""<b class='bold'>" & HttpUtility.JavaScriptStringEncode(Server.HtmlEncode(dsLU.Tables("Request").Rows(i).Item("Status").ToString)) & "</b>"");" & vbCrLf
 
             'Populate outcome
             OutcomeList = dsLU.Tables("Request").Rows(i).Item("InitialLUEventDetailID").ToString
@@ -98,7 +98,7 @@ Public Class LU_RequestType
             OutcomeList = "Panel.RequestFrm.OutcomeCmb.options.length = 1;" & vbCrLf
             For i = 0 To dsLU.Tables("Outcome").Rows.Count - 1
 
-                OutcomeList = OutcomeList & "Panel.AddComboItem(Panel.RequestFrm.OutcomeCmb, " & dsLU.Tables("Outcome").Rows(i).Item("LUEventDetailOutcomeID").ToString & ", '" & dsLU.Tables("Outcome").Rows(i).Item("Outcome").ToString & "');" & vbCrLf
+                OutcomeList = OutcomeList & "Panel.AddComboItem(Panel.RequestFrm.OutcomeCmb, " & dsLU.Tables("Outcome").Rows(i).Item("LUEventDetailOutcomeID").ToString & ", '" & HttpUtility.JavaScriptStringEncode(dsLU.Tables("Outcome").Rows(i).Item("Outcome").ToString) & "');" & vbCrLf
 
             Next
         End If

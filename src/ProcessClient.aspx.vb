@@ -55,11 +55,11 @@ Public Class ProcessClient
         Dim i As Integer
         For i = 0 To dsClient.Tables("Detail").Rows.Count - 1
             ClientDetailRS = "<input type='hidden' name='ClientID' value=" & dsClient.Tables("Detail").Rows(i).Item("ClientID").ToString & ">" & vbCrLf & _
-                "<input type='hidden' name='ClientName' value='" & dsClient.Tables("Detail").Rows(i).Item("ClientName").ToString & "'>" & vbCrLf & _
-                "<input type='hidden' name='PhoneNo' value='" & dsClient.Tables("Detail").Rows(i).Item("PhoneNo").ToString & "'>" & vbCrLf & _
-                "<input type='hidden' name='FaxNo' value='" & dsClient.Tables("Detail").Rows(i).Item("FaxNo").ToString & "'>" & vbCrLf & _
-                "<input type='hidden' name='EmailAddress' value='" & dsClient.Tables("Detail").Rows(i).Item("EmailAddress").ToString & "'>" & vbCrLf & _
-                "<input type='hidden' name='WebAddress' value='" & dsClient.Tables("Detail").Rows(i).Item("WebAddress").ToString & "'>" & vbCrLf & _
+                "<input type='hidden' name='ClientName' value='" & Server.HtmlEncode(dsClient.Tables("Detail").Rows(i).Item("ClientName").ToString) & "'>" & vbCrLf & _
+                "<input type='hidden' name='PhoneNo' value='" & Server.HtmlEncode(dsClient.Tables("Detail").Rows(i).Item("PhoneNo").ToString) & "'>" & vbCrLf & _
+                "<input type='hidden' name='FaxNo' value='" & Server.HtmlEncode(dsClient.Tables("Detail").Rows(i).Item("FaxNo").ToString) & "'>" & vbCrLf & _
+                "<input type='hidden' name='EmailAddress' value='" & Server.HtmlEncode(dsClient.Tables("Detail").Rows(i).Item("EmailAddress").ToString) & "'>" & vbCrLf & _
+                "<input type='hidden' name='WebAddress' value='" & Server.HtmlEncode(dsClient.Tables("Detail").Rows(i).Item("WebAddress").ToString) & "'>" & vbCrLf & _
                 "<input type='hidden' name='MailingAddress' value=" & dsClient.Tables("Detail").Rows(i).Item("MailingAddress").ToString & ">" & vbCrLf & _
                 "<input type='hidden' name='BillingAddress' value=" & dsClient.Tables("Detail").Rows(i).Item("BillingAddress").ToString & ">" & vbCrLf
         Next

@@ -124,12 +124,15 @@ Public Class RequestsTests
 
     <Fact> Public Sub RequestTypeGivesTheInitialEventRecordStatusAndOutcomes()
         Dim w = Workflow()
+        Dim st = CInt(Db.Scalar("INSERT INTO dbo.status SELECT max(statusid) + 1, 'On ""hold""' FROM dbo.status RETURNING statusid"))
+        Db.Exec("UPDATE dbo.luevent SET event = @n, initialstatusid = @s WHERE lueventid = @e", "n", "Ev" & w(1) & "'s", "s", st, "e", w(1))
+        Db.Exec("UPDATE dbo.lueventdetailoutcome SET outcome = 'Don''t go' WHERE lueventdetailoutcomeid = @o", "o", w(4))
         Dim b = Browser.Admin()
         Dim r = b.Page("LU_RequestType.aspx?RequestTypeID=" & w(0))
-        Assert.Equal("-1|Review|" & w(4) & "|Ev" & w(1) & "|||1|0|" & w(1) & "|1|true|false|Insert", Var(r, "EventProcessRS"))
-        Assert.Contains("Panel.RequestFrm.EventEdit.value = 'Ev" & w(1) & "';" & vbCrLf & "Panel.RequestFrm.StatusID.value = 1;" & vbCrLf &
-                        "Panel.WriteText('RequestEventLbl', ""<b class='bold'>New</b>"");", r.Body)
-        Assert.Contains("Panel.RequestFrm.OutcomeCmb.options.length = 1;" & vbCrLf & "Panel.AddComboItem(Panel.RequestFrm.OutcomeCmb, " & w(4) & ", 'Go');", r.Body)
+        Assert.Equal("-1|Review|" & w(4) & "|Ev" & w(1) & "'s|||1|0|" & w(1) & "|" & st & "|true|false|Insert", Var(r, "EventProcessRS"))
+        Assert.Contains("Panel.RequestFrm.EventEdit.value = 'Ev" & w(1) & "\u0027s';" & vbCrLf & "Panel.RequestFrm.StatusID.value = " & st & ";" & vbCrLf &
+                        "Panel.WriteText('RequestEventLbl', ""<b class='bold'>On &quot;hold&quot;</b>"");", r.Body)
+        Assert.Contains("Panel.RequestFrm.OutcomeCmb.options.length = 1;" & vbCrLf & "Panel.AddComboItem(Panel.RequestFrm.OutcomeCmb, " & w(4) & ", 'Don\u0027t go');", r.Body)
         Assert.DoesNotContain("'Done'", r.Body)
         ' a type without a workflow gives nothing
         r = b.Page("LU_RequestType.aspx?RequestTypeID=-3")
