@@ -554,7 +554,8 @@ CREATE FUNCTION dbo.Web_ChangeRequest_GetCurrentEvent_ByChangeRequestID(ChangeRe
   $$ SELECT x.eventdetailid, x.lueventdetailid, x.caption, coalesce(x.lueventdetailoutcomeid, d.defaultoutcomeid),
        x.description, x.internalnotes, x.outcomebyuserid, x.process, d.descriptionrequired, d.mustprocessevent
      FROM dbo.changerequest c JOIN dbo.eventdetail x ON x.eventid = c.eventid AND NOT x.process
-     LEFT JOIN dbo.lueventdetail d ON d.lueventdetailid = x.lueventdetailid WHERE c.changerequestid = $1 $$;
+     LEFT JOIN dbo.lueventdetail d ON d.lueventdetailid = x.lueventdetailid WHERE c.changerequestid = $1
+     ORDER BY x.eventdetailid $$;
 
 CREATE FUNCTION dbo.ChangeRequest_ListEventHistory(ChangeRequestID integer) RETURNS TABLE (EventDetailID integer,
   Description text, InternalNotes text, Caption varchar, ParentID integer, ProcessBy varchar, DateOfEvent timestamp)

@@ -163,6 +163,8 @@ Public Class ProcessRequest
             If EventProcessRS <> "" Then EventProcessRS = EventProcessRS & "::"
             If CurrentEvent_ds.Tables("Event").Rows(i).Item("LUEventDetailOutcomeID").ToString <> "" Then
                 LUEvent_id = CurrentEvent_ds.Tables("Event").Rows(i).Item("LUEventDetailOutcomeID").ToString
+            Else
+                LUEvent_id = 0
             End If
             EventProcessRS = EventProcessRS _
             & CurrentEvent_ds.Tables("Event").Rows(i).Item("EventDetailID").ToString & "|" _
