@@ -42,7 +42,7 @@ Public Class SaveRequestFrm
             objCRID.Value = Request.Form("RSPrimaryID")
             objCheckTitle.Parameters.Add(objCRID)
 
-            objTitle = New SqlParameter("@Title", SqlDbType.VarChar, 50)
+            objTitle = New SqlParameter("@Title", SqlDbType.VarChar, 100)
             objTitle.Value = Request.Form("Title")
             objCheckTitle.Parameters.Add(objTitle)
 

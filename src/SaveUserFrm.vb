@@ -45,7 +45,7 @@ Public Class SaveUserFrm
             objUserID.Value = Request.Form("UserID")
             objCheckUser.Parameters.Add(objUserID)
 
-            objUserName = New SqlParameter("@UserName", SqlDbType.VarChar, 50)
+            objUserName = New SqlParameter("@UserName", SqlDbType.VarChar, 30)
             objUserName.Value = Request.Form("UserName")
             objCheckUser.Parameters.Add(objUserName)
 
