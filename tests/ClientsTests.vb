@@ -1,4 +1,4 @@
-' Clients, projects, project types and lookups (issue 5), run behind the expiry check.
+' Clients, projects, project types and lookups, run behind the expiry check.
 Public Class ClientsTests
     ' A logged on user of security level 2, other than admin.
     Private Shared Function OtherUser() As Browser

@@ -1,4 +1,4 @@
-' Search and documents (issue 7), run behind the expiry check.
+' Search and documents, run behind the expiry check.
 Public Class DocsTests
     Private Const Missing = "<script>alert('Error. file does not exist.');</script>"
 

@@ -1,4 +1,4 @@
-' Logon, logout, the database version and the expiry check (issue 3).
+' Logon, logout, the database version and the expiry check.
 Public Class LogonTests
     <Fact> Public Sub GoodLogonStoresTheSessionAndGoesToMainFrm()
         Dim name = Db.Unique("lg")

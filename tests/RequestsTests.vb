@@ -1,4 +1,4 @@
-' Change requests, workflow events and the project tree (issue 6), run behind the expiry check.
+' Change requests, workflow events and the project tree, run behind the expiry check.
 Public Class RequestsTests
     ' The decoded value of a script variable a page writes: var Name = '...';
     Private Shared Function Var(r As Reply, name As String) As String

@@ -1,4 +1,4 @@
-' Users, security and settings (issue 4), run behind the expiry check.
+' Users, security and settings, run behind the expiry check.
 Public Class UsersTests
     ' A new user of security level 2 with password "pw", logged on.
     Private Shared Function NewBrowser(ByRef name As String, ByRef id As Integer) As Browser
