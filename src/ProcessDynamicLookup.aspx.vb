@@ -35,20 +35,20 @@ Public Class ProcessDynamicLookup
         prmLookupID.Value = Request.QueryString("LookupID")
         cmd.Parameters.Add(prmLookupID)
 
-        Dim dadZips As SqlDataAdapter = New SqlDataAdapter(cmd)
-        Dim dstZips As DataSet = New DataSet
-        dadZips.Fill(dstZips, "LookupProc")
+        Dim dadLookupProc As SqlDataAdapter = New SqlDataAdapter(cmd)
+        Dim dstLookupProc As DataSet = New DataSet
+        dadLookupProc.Fill(dstLookupProc, "LookupProc")
 
-        For intCurrentRow = 0 To dstZips.Tables("LookupProc").Rows.Count - 1
-            LookupFieldID = dstZips.Tables("LookupProc").Rows(intCurrentRow)("PrimaryIDFieldName").ToString
+        For intCurrentRow = 0 To dstLookupProc.Tables("LookupProc").Rows.Count - 1
+            LookupFieldID = dstLookupProc.Tables("LookupProc").Rows(intCurrentRow)("PrimaryIDFieldName").ToString
 
-            DescriptionFieldName = dstZips.Tables("LookupProc").Rows(intCurrentRow)("DescriptionFieldName").ToString
+            DescriptionFieldName = dstLookupProc.Tables("LookupProc").Rows(intCurrentRow)("DescriptionFieldName").ToString
             LookupScript = "Panel.document.forms[0].PrimaryIDName.value = '" + LookupFieldID + "';" + ControlChars.CrLf + _
-            "var TableName = '" + dstZips.Tables("LookupProc").Rows(intCurrentRow)("ActualTableName").ToString + "';" + ControlChars.CrLf
+            "var TableName = '" + dstLookupProc.Tables("LookupProc").Rows(intCurrentRow)("ActualTableName").ToString + "';" + ControlChars.CrLf
 
             ' The list procedure's name is read from the definition row itself, and it is run with
             ' no parameters.
-            Dim cmdLookups As SqlCommand = New SqlCommand(dstZips.Tables("LookupProc").Rows(intCurrentRow)("ListActive_ProcedureName").ToString, CType(Session("DBCon"), SqlConnection))
+            Dim cmdLookups As SqlCommand = New SqlCommand(dstLookupProc.Tables("LookupProc").Rows(intCurrentRow)("ListActive_ProcedureName").ToString, CType(Session("DBCon"), SqlConnection))
             cmdLookups.CommandType = CommandType.StoredProcedure
 
             Dim dadLookups As SqlDataAdapter = New SqlDataAdapter(cmdLookups)
