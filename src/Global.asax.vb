@@ -123,8 +123,8 @@ Public Class [Global]
         Try
             Dim myAsciiEncoder As New System.Text.ASCIIEncoding()
             temp = myAsciiEncoder.GetBytes(aKey)
-            Dim mySHA256 As SHA1CryptoServiceProvider = New SHA1CryptoServiceProvider
-            result = mySHA256.ComputeHash(temp)
+            Dim mySHA1 As SHA1CryptoServiceProvider = New SHA1CryptoServiceProvider
+            result = mySHA1.ComputeHash(temp)
             Dim _
                localKey(7),
                localIV(7) As Byte
