@@ -111,8 +111,8 @@ Public Class DocsTests
         Dim b = Browser.Admin()
         Dim data = Text.Encoding.UTF8.GetBytes("project plan" & vbCrLf)
         Dim t = Upload(b, "plan.txt", data).Field("TempDocumentID")
-        Dim p = CStr(Db.Scalar("SELECT idvalue FROM dbo.sa_GetNextID('ProjectID')"))
-        Dim d = CStr(Db.Scalar("SELECT idvalue FROM dbo.sa_GetNextID('DocumentID')"))
+        Dim p = CStr(Db.NextId("ProjectID"))
+        Dim d = CStr(Db.NextId("DocumentID"))
         Dim save = Function(action As String, doc As String) b.Page("SaveProjectFrm.aspx", "RSPrimaryID", p, "ProjectName", Db.Unique("Doc"),
             "ActionType", action, "ProjectType", "-1", "Description", "", "ClientRS", "", "AreaRS", "", "VersionRS", "", "ContactRS", "",
             "UserRS", "", "DocumentRS", doc)

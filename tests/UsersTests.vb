@@ -84,7 +84,7 @@ Public Class UsersTests
     End Sub
 
     <Fact> Public Sub UserFormListsOptionsAndAdminPanelBySecurityLevel()
-        Dim c = CInt(Db.Scalar("SELECT idvalue FROM dbo.sa_GetNextID('ClientID')")), k = c + 100000, cn = Db.Unique("Cl")
+        Dim c = Db.NextId("ClientID"), k = c + 100000, cn = Db.Unique("Cl")
         Db.Exec("INSERT INTO dbo.client (clientid, clientname) VALUES (@c, @n)", "c", c, "n", cn)
         Db.Exec("INSERT INTO dbo.clientcontact (clientcontactid, clientid, firstname, lastname) VALUES (@k, @c, 'Jane', 'Doe')", "k", k, "c", c)
         Dim r = Browser.Admin().Page("FrmUser.aspx")
@@ -122,7 +122,7 @@ Public Class UsersTests
     <Fact> Public Sub SaveUserInsertsAndUpdates()
         Dim b = Browser.Admin()
         Dim name = Db.Unique("nu")
-        Dim id = CInt(Db.Scalar("SELECT idvalue FROM dbo.sa_GetNextID('UserID')"))
+        Dim id = Db.NextId("UserID")
         Dim r = SaveUser(b, id, name, "Insert", "2", "-2", "-1", "false", "false")
         Assert.Equal({"EXECUTED", "", "Insert"}, {r.Field("Flag"), r.Field("RecordLockedBy"), r.Field("ActionType")})
         Assert.Equal("/SystemChangePassword.aspx?isDialog=false", New Browser().Logon(name, "").Location)
@@ -140,7 +140,7 @@ Public Class UsersTests
         Dim name As String = Nothing, id As Integer
         Dim other = NewBrowser(name, id)
         Dim b = Browser.Admin()
-        Dim newId = CInt(Db.Scalar("SELECT idvalue FROM dbo.sa_GetNextID('UserID')"))
+        Dim newId = Db.NextId("UserID")
         Dim r = SaveUser(b, newId, name.ToUpper(), "Insert", "2", "-2", "-1", "false", "false")
         Assert.Equal({"EXECUTED", "Exist"}, {r.Field("Flag"), r.Field("ActionType")})
         Assert.Equal(0L, Db.Scalar("SELECT count(*) FROM dbo.users WHERE userid = @i", "i", newId))
